@@ -119,7 +119,7 @@ Public Class Loader
         objREADER.Close()
         If newF <> LaunchedFromMajor + "." + LaunchedFromMinor Then
             If MsgBox("Updated version " + newF + " of Gmail Desktop Notifier released " + newD + " is available online. Would you like to download and install it now?", MsgBoxStyle.Information + MsgBoxStyle.YesNo) = MsgBoxResult.No Then End
-            System.Diagnostics.Process.Start(Application.ExecutablePath, "updates")
+            System.Diagnostics.Process.Start(Application.ExecutablePath, "updates_daemon " + LaunchedFromMajor + " " + LaunchedFromMinor)
             saveS("RECENT-UPDATE-CHECK-RESULT", "UPDATES FOUND", LaunchedFromMajor)
             End
         Else
