@@ -1,0 +1,84 @@
+' The rules, branches and error paths that the jobs rest on.
+Public Class RuleTests
+
+    <Fact>
+    Public Sub AnIndexEntryLeadingOutsideTheProgramFolderIsRefused()
+        Dim index As String = File.ReadAllText(Path.Combine(User.Server, "index.txt"))
+        Try
+            File.WriteAllText(Path.Combine(User.Server, "index.txt"), "6.6|2026-12-01" & vbLf & index)
+            File.WriteAllText(Path.Combine(User.Server, "index6.6.txt"), New String("#"c, 46) & vbLf & "..\.." & vbLf & "escaped.txt" & vbLf & "5" & vbLf & "d41d8cd98f00b204e9800998ecf8427e" & vbLf)
+            Using u As New User
+                u.Start("installation_daemon")
+                User.FindWindow("^Click button below")
+                User.Click("^Install$")
+                User.Dismiss("^belvetor$", "^OK$")
+                u.Start("updates_daemon 6 5")
+                User.FindWindow("^Updates available")
+                User.Click("^Update$")
+                User.Dismiss("^belvetor$", "^OK$")
+                Assert.Empty(Directory.GetFiles(u.Home, "escaped.txt", SearchOption.AllDirectories))
+            End Using
+        Finally
+            File.WriteAllText(Path.Combine(User.Server, "index.txt"), index)
+            File.Delete(Path.Combine(User.Server, "index6.6.txt"))
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub ReleaseRecordRefusesAnInstalledFolderAndAnEmptyVersion()
+        Using u As New User
+            Dim installed As String = Path.Combine(u.Home, "installed")
+            Dim exe As String = u.CopyExeTo(installed)
+            File.WriteAllText(Path.Combine(installed, "major.txt"), "3")
+            Dim refused As Process = u.Start("cc", exe)
+            User.Dismiss("^belvetor$", "^OK$")
+            Assert.True(refused.WaitForExit(20000))
+            Dim cc As Process = u.Start("cc", u.CopyExeTo(Path.Combine(u.Home, "release")))
+            u.Answer("^What is the MAJOR version\?$", "5")
+            u.Answer("^What is the MINOR version\?$", "")
+            User.Dismiss("^belvetor$", "^OK$")
+            Assert.True(cc.WaitForExit(20000))
+            Assert.Empty(Directory.GetFiles(u.Desktop))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub UpdatesSaysUpToDateAndOffersSetupForAnotherMajor()
+        Using u As New User
+            u.Start("updates_daemon 4 0")
+            User.FindWindow("^Application is up to date\.$")
+            User.Dismiss("online update$", "^Close$")
+            u.Start("updates_daemon 3 1")
+            User.FindWindow("^Updates available")
+            User.Click("^Update$")
+            User.Dismiss("^Gmail Desktop Notifier$", "^Yes$")
+            User.FindWindow("^Setup$")
+            Assert.Single(Directory.GetFiles(u.Temp, "i_gmailnotif*.exe"))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub StopEndsTheRunningNotifierAndRestartStartsItWithWstartup()
+        Dim folder As String = Path.Combine(Path.GetTempPath(), "belvetor-services-" & Guid.NewGuid().ToString("N"))
+        Directory.CreateDirectory(Path.Combine(folder, "running"))
+        Directory.CreateDirectory(Path.Combine(folder, "installed"))
+        ' Copies of native programs, since a Mono-run program's main module is Mono itself.
+        File.Copy("/bin/sleep", Path.Combine(folder, "running/brivaliagmailnotifier.exe"))
+        File.Copy("/bin/touch", Path.Combine(folder, "installed/brivaliagmailnotifier.exe"))
+        Dim notifier As Process = Process.Start(Path.Combine(folder, "running/brivaliagmailnotifier.exe"), "60")
+        Dim before As String = Environment.CurrentDirectory
+        Try
+            stopRunningServices()
+            Assert.True(notifier.WaitForExit(5000))
+            Assert.True(SoftwareWasShutDownDuringInstallation)
+            CommonProceduresA6.SoftwarePFfolder = Path.Combine(folder, "installed")
+            Environment.CurrentDirectory = folder
+            restartRunningServices()
+            User.WaitFor(Function() File.Exists(Path.Combine(folder, "wstartup")), "the notifier to start with wstartup")
+        Finally
+            Environment.CurrentDirectory = before
+            If Not notifier.HasExited Then notifier.Kill()
+            Directory.Delete(folder, True)
+        End Try
+    End Sub
+End Class
