@@ -36,10 +36,13 @@ Module CommonProceduresA6
             line = line.Trim
             If line.StartsWith("[") Then
                 inSection = String.Equals(line, "[" & Section & "]", StringComparison.OrdinalIgnoreCase)
-            ElseIf inSection AndAlso InStr(line, "=") > 0 AndAlso String.Equals(Split(line, "=")(0).Trim, KeyName, StringComparison.OrdinalIgnoreCase) Then
+            ElseIf inSection AndAlso IsINIKey(line, KeyName) Then
                 Return Mid(line, InStr(line, "=") + 1)
             End If
         Next
+    End Function
+    Private Function IsINIKey(ByVal line As String, ByVal KeyName As String) As Boolean
+        IsINIKey = InStr(line, "=") > 0 AndAlso String.Equals(Split(line, "=")(0).Trim, KeyName, StringComparison.OrdinalIgnoreCase)
     End Function
     ''' <summary>
     ''' Replaces the key's value in place, or adds the key (and its section) when missing.
@@ -55,7 +58,7 @@ Module CommonProceduresA6
                 If sectionLine >= 0 Then Exit For
                 If String.Equals(line, "[" & Section & "]", StringComparison.OrdinalIgnoreCase) Then sectionLine = i : insertAt = i + 1
             ElseIf sectionLine >= 0 Then
-                If InStr(line, "=") > 0 AndAlso String.Equals(Split(line, "=")(0).Trim, KeyName, StringComparison.OrdinalIgnoreCase) Then
+                If IsINIKey(line, KeyName) Then
                     lines(i) = KeyName & "=" & Value
                     System.IO.File.WriteAllLines(FileName, lines)
                     Exit Sub
