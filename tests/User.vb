@@ -88,8 +88,12 @@ Public Class User
     End Function
 
     Public Shared Function FindWindow(ByVal pattern As String) As String
-        WaitFor(Function() Xdo("search --name """ & pattern & """").Trim() <> "", "a window " & pattern)
-        Return Xdo("search --name """ & pattern & """").Trim().Split(ControlChars.Lf)(0)
+        Dim found As String = ""
+        WaitFor(Function()
+                    found = Xdo("search --name """ & pattern & """").Trim()
+                    Return found <> ""
+                End Function, "a window " & pattern)
+        Return found.Split(ControlChars.Lf)(0)
     End Function
 
     Public Shared Sub Click(ByVal pattern As String)
