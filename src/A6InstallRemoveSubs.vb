@@ -115,7 +115,7 @@ Module A6InstallRemoveSubs
             ' 4882.
             fsize1 = Int(fsize1 / 1024)
             Try
-                registryKey1 = Microsoft.Win32.Registry.CurrentUser.OpenSubKey("Software\Microsoft\Windows\CurrentVersion\Uninstall", True)
+                registryKey1 = Microsoft.Win32.Registry.CurrentUser.CreateSubKey("Software\Microsoft\Windows\CurrentVersion\Uninstall")
                 ' CreateSubKey opens the key if it already exists, so reinstalling the same major
                 ' version overwrites its values.
                 registryKey2 = registryKey1.CreateSubKey("gmailnotif" & SMAJ)
@@ -134,6 +134,9 @@ Module A6InstallRemoveSubs
                 registryKey2.SetValue("URLUpdateInfo", "http://brivalia.com")
             Catch ex1 As Exception
                 MsgBox(ex1.Message.ToString, MsgBoxStyle.OkOnly + MsgBoxStyle.Exclamation, "Gmail Desktop Notifier")
+            Finally
+                If registryKey2 IsNot Nothing Then registryKey2.Close()
+                If registryKey1 IsNot Nothing Then registryKey1.Close()
             End Try
         Else
             Try
@@ -142,6 +145,8 @@ Module A6InstallRemoveSubs
                 registryKey1.DeleteSubKey("gmailnotif" & SMAJ)
             Catch ex1 As Exception
                 MsgBox(ex1.Message.ToString, MsgBoxStyle.OkOnly + MsgBoxStyle.Exclamation, "Gmail Desktop Notifier")
+            Finally
+                If registryKey1 IsNot Nothing Then registryKey1.Close()
             End Try
         End If
     End Sub
