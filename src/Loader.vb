@@ -55,7 +55,7 @@ Public Class Loader
                 MsgBox("Cant kill " + strTextFileToCreate + vbCrLf + ex.Message.ToString, MsgBoxStyle.Critical)
             End Try
         End If
-        System.IO.File.Copy(Application.ExecutablePath, Environment.GetFolderPath(Environment.SpecialFolder.DesktopDirectory) + "\gmailnotif.exe")
+        System.IO.File.Copy(Application.ExecutablePath, Environment.GetFolderPath(Environment.SpecialFolder.DesktopDirectory) + "\gmailnotif.exe", True)
         Try
             System.IO.File.Copy(System.IO.Path.GetTempPath + "current_condition.txt", strTextFileToCreate)
             MsgBox("Current file/folder condition recorded! Text file has been created on your desktop. Copy it with the program files (!) to the server, and be happy.", MsgBoxStyle.Information)

@@ -103,6 +103,8 @@ Public Class JobTests
             Directory.CreateDirectory(Path.Combine(release, "data"))
             File.WriteAllText(Path.Combine(release, "Notifier.EXE"), "notifier")
             File.WriteAllText(Path.Combine(release, "data/sounds.txt"), "chime")
+            Directory.CreateDirectory(u.Desktop)
+            File.WriteAllText(Path.Combine(u.Desktop, "gmailnotif.exe"), "left by an earlier release")
             Dim cc As Process = u.Start("cc", u.CopyExeTo(release))
             u.Answer("^What is the MAJOR version\?$", "5")
             u.Answer("^What is the MINOR version\?$", "2")
@@ -123,7 +125,7 @@ Public Class JobTests
                 records.Add(String.Join("|", lines, i + 1, 4))
             Next
             Assert.Equal(expected.OrderBy(Function(r) r), records.OrderBy(Function(r) r))
-            Assert.True(File.Exists(Path.Combine(u.Desktop, "gmailnotif.exe")))
+            Assert.Equal(File.ReadAllBytes(User.Built), File.ReadAllBytes(Path.Combine(u.Desktop, "gmailnotif.exe")))
         End Using
     End Sub
 
