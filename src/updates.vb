@@ -103,7 +103,7 @@ Public Class Updates
             MsgBox("Can't connect to our server. If other programs works fine with the internet then it is your firewall or antivirus blocking connection of the installer. If other programs can't connect to the internet too then it is probably internet connection failure - try again later.", MsgBoxStyle.Exclamation) : End
         End If
         Dim direction, s As String
-        Dim myMajor, myMinor As String
+        Dim myMajor, myMinor As Integer
         Dim NewerFound As Boolean = False
         Dim sr As New StreamReader(System.IO.Path.GetTempPath & "index.txt")
         Do Until sr.EndOfStream

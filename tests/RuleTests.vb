@@ -54,6 +54,14 @@ Public Class RuleTests
             User.Dismiss("^Gmail Desktop Notifier$", "^Yes$")
             User.FindWindow("^Setup$")
             Assert.Single(Directory.GetFiles(u.Temp, "i_gmailnotif*.exe"))
+            ' Minors compare as numbers: 4.10 is newer than 4.9.
+            User.Publish("4.10", "")
+            Try
+                u.Start("updates_daemon 4 9")
+                User.FindWindow("^Updates available")
+            Finally
+                User.Withdraw("4.10")
+            End Try
         End Using
     End Sub
 

@@ -39,6 +39,18 @@ Public Class User
         Return Path.Combine(folder, "belvetor.exe")
     End Function
 
+    ''' <summary>Lists a release on the server above the others, with these index records.</summary>
+    Public Shared Sub Publish(ByVal version As String, ByVal records As String)
+        File.WriteAllText(Path.Combine(Server, "index.txt"), version & "|2026-12-01" & vbLf & File.ReadAllText(Path.Combine(Server, "index.txt")))
+        File.WriteAllText(Path.Combine(Server, "index" & version & ".txt"), records)
+    End Sub
+
+    Public Shared Sub Withdraw(ByVal version As String)
+        File.WriteAllLines(Path.Combine(Server, "index.txt"), File.ReadAllLines(Path.Combine(Server, "index.txt")).Where(Function(l) Not l.StartsWith(version & "|")))
+        File.Delete(Path.Combine(Server, "index" & version & ".txt"))
+        If Directory.Exists(Path.Combine(Server, version)) Then Directory.Delete(Path.Combine(Server, version), True)
+    End Sub
+
     ''' <summary>Runs stubs/run with these arguments, from the folder of exe.</summary>
     Public Function Start(ByVal args As String, Optional ByVal exe As String = Nothing) As Process
         exe = If(exe, Built)
