@@ -288,6 +288,14 @@ Public Class Installer
     Private Sub WC_DownloadFileCompleted(ByVal sender As Object, ByVal e As System.ComponentModel.AsyncCompletedEventArgs) Handles WC.DownloadFileCompleted
         WC.Dispose()
 
+        If e.Cancelled Then
+            Exit Sub
+        End If
+        If e.Error IsNot Nothing Then
+            MsgBox(e.Error.Message, MsgBoxStyle.Exclamation, "Gmail Desktop Notifier")
+            End
+        End If
+
         DownloadedSoFar = DownloadedSoFar + A4(CurrentDownloadedFileInArray - 1)
         ProgressBar1.Value = DownloadedSoFar
         Application.DoEvents()

@@ -32,6 +32,8 @@ Public Class Updates
 
     Private Sub WC_DownloadFileCompleted(ByVal sender As Object, ByVal e As System.ComponentModel.AsyncCompletedEventArgs) Handles WC.DownloadFileCompleted
         WC.Dispose()
+        If e.Cancelled Then Exit Sub
+        If e.Error IsNot Nothing Then MsgBox(e.Error.Message, MsgBoxStyle.Exclamation, "Gmail Desktop Notifier") : End
         DownloadedSoFar = DownloadedSoFar + A4(CurrentDownloadedFileInArray - 1)
         Application.DoEvents()
         DownloadInProgress = False
@@ -291,6 +293,7 @@ Public Class Updates
 
         If Button1status = 4 Then
             'running Cancel code
+            Downloader.Enabled = False
             WC.CancelAsync()
             WC.Dispose()
             Button1.Text = "Close"

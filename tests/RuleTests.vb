@@ -3,10 +3,8 @@ Public Class RuleTests
 
     <Fact>
     Public Sub AnIndexEntryLeadingOutsideTheProgramFolderIsRefused()
-        Dim index As String = File.ReadAllText(Path.Combine(User.Server, "index.txt"))
+        User.Publish("6.6", User.Record("..\..", "escaped.txt", ""))
         Try
-            File.WriteAllText(Path.Combine(User.Server, "index.txt"), "6.6|2026-12-01" & vbLf & index)
-            File.WriteAllText(Path.Combine(User.Server, "index6.6.txt"), New String("#"c, 46) & vbLf & "..\.." & vbLf & "escaped.txt" & vbLf & "5" & vbLf & "d41d8cd98f00b204e9800998ecf8427e" & vbLf)
             Using u As New User
                 u.Start("installation_daemon")
                 User.FindWindow("^Click button below")
@@ -19,8 +17,49 @@ Public Class RuleTests
                 Assert.Empty(Directory.GetFiles(u.Home, "escaped.txt", SearchOption.AllDirectories))
             End Using
         Finally
-            File.WriteAllText(Path.Combine(User.Server, "index.txt"), index)
-            File.Delete(Path.Combine(User.Server, "index6.6.txt"))
+            User.Withdraw("6.6")
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub AFailedOrCancelledDownloadLeavesTheInstalledVersion()
+        ' 4.10 keeps twenty files as they are, changes the notifier and lists a file the server lacks.
+        Dim records As String = ""
+        For i As Integer = 1 To 20
+            records &= User.Record("", "kept" & i & ".txt", "kept")
+        Next
+        User.Publish("4.10", records & User.Record("", "brivaliagmailnotifier.exe", "notifier 4.10") & User.Record("data", "missing.txt", "missing"))
+        Directory.CreateDirectory(Path.Combine(User.Server, "4.10"))
+        File.WriteAllText(Path.Combine(User.Server, "4.10/brivaliagmailnotifier.exe"), "notifier 4.10")
+        Try
+            Using u As New User
+                u.Install(1)
+                Dim pf As String = u.ProgramFolder("4")
+                For i As Integer = 1 To 20
+                    File.WriteAllText(Path.Combine(pf, "kept" & i & ".txt"), "kept")
+                Next
+                ' Cancel while the kept files are passed over, a tick each.
+                u.Start("updates", u.CopyExeTo(pf))
+                User.FindWindow("^Updates available")
+                User.Click("^Update$")
+                User.FindWindow("^Updating files")
+                User.Click("^Cancel$")
+                Threading.Thread.Sleep(4000)
+                Assert.Equal(File.ReadAllBytes(Path.Combine(User.Server, "4.0/brivaliagmailnotifier.exe")), File.ReadAllBytes(Path.Combine(pf, "brivaliagmailnotifier.exe")))
+                User.Dismiss("online update$", "^Close$")
+                u.Start("updates", Path.Combine(pf, "belvetor.exe"))
+                User.FindWindow("^Updates available")
+                User.Click("^Update$")
+                User.Dismiss("^Gmail Desktop Notifier$", "^OK$")
+                u.Start("installation_daemon")
+                User.FindWindow("^Click button below")
+                User.Click("^Install$")
+                User.Dismiss("^Gmail Desktop Notifier$", "^OK$")
+                Assert.Equal("0", File.ReadAllText(Path.Combine(pf, "minor.txt")).Trim())
+                Assert.DoesNotContain("UPDATED OK", u.Settings("4"))
+            End Using
+        Finally
+            User.Withdraw("4.10")
         End Try
     End Sub
 

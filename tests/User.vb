@@ -51,6 +51,14 @@ Public Class User
         If Directory.Exists(Path.Combine(Server, version)) Then Directory.Delete(Path.Combine(Server, version), True)
     End Sub
 
+    ''' <summary>One record of a release index: folder, name, size and MD5 of these contents.</summary>
+    Public Shared Function Record(ByVal folder As String, ByVal name As String, ByVal contents As String) As String
+        Using md5 As Security.Cryptography.MD5 = Security.Cryptography.MD5.Create()
+            Dim hash As String = BitConverter.ToString(md5.ComputeHash(Text.Encoding.ASCII.GetBytes(contents))).Replace("-", "").ToLower()
+            Return New String("#"c, 46) & vbLf & folder & vbLf & name & vbLf & contents.Length & vbLf & hash & vbLf
+        End Using
+    End Function
+
     ''' <summary>Runs stubs/run with these arguments, from the folder of exe.</summary>
     Public Function Start(ByVal args As String, Optional ByVal exe As String = Nothing) As Process
         exe = If(exe, Built)
