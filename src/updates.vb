@@ -124,6 +124,7 @@ Public Class Updates
                 End
             End Try
         Loop
+        sr.Close()
         If ComboBox1.Items.Count > 0 Then ComboBox1.SelectedIndex = 0
 
         If Not NewerFound Then
