@@ -47,6 +47,7 @@ Public Class RuleTests
                 Threading.Thread.Sleep(4000)
                 Assert.Equal(File.ReadAllBytes(Path.Combine(User.Server, "4.0/brivaliagmailnotifier.exe")), File.ReadAllBytes(Path.Combine(pf, "brivaliagmailnotifier.exe")))
                 User.Dismiss("online update$", "^Close$")
+                ' A file the server lacks: Updates and Setup stop and say so.
                 u.Start("updates", Path.Combine(pf, "belvetor.exe"))
                 User.FindWindow("^Updates available")
                 User.Click("^Update$")
