@@ -119,7 +119,7 @@ Public Class RuleTests
             stopRunningServices()
             Assert.True(notifier.WaitForExit(5000))
             Assert.True(SoftwareWasShutDownDuringInstallation)
-            CommonProceduresA6.SoftwarePFfolder = Path.Combine(folder, "installed")
+            CommonProcedures.SoftwarePFfolder = Path.Combine(folder, "installed")
             Environment.CurrentDirectory = folder
             restartRunningServices()
             User.WaitFor(Function() File.Exists(Path.Combine(folder, "wstartup")), "the notifier to start with wstartup")

@@ -1,4 +1,4 @@
-Module A6InstallRemoveSubs
+Module InstallRemoveSubs
     Public A2(0) As String
     Public A3(0) As String
     Public A4(0) As String
@@ -44,7 +44,7 @@ Module A6InstallRemoveSubs
         Dim str1 As String
         Try
             ' Settings are kept per version in a folder under the roaming AppData directory.
-            str1 = CommonProceduresA6.ReadINI("SETTINGS", settingValue, System.Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData) & "\gmailnotif" & SoftVersion & "\settings.ini", "")
+            str1 = CommonProcedures.ReadINI("SETTINGS", settingValue, System.Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData) & "\gmailnotif" & SoftVersion & "\settings.ini", "")
         Catch ex1 As Exception
             str1 = ""
         End Try
@@ -55,7 +55,7 @@ Module A6InstallRemoveSubs
     ''' </summary>
     Public Sub saveS(ByVal settingValue As String, ByVal settingData As String, ByVal SoftVersion As String)
         Try
-            CommonProceduresA6.WriteINI("SETTINGS", settingValue, settingData, System.Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData) & "\gmailnotif" & SoftVersion & "\settings.ini")
+            CommonProcedures.WriteINI("SETTINGS", settingValue, settingData, System.Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData) & "\gmailnotif" & SoftVersion & "\settings.ini")
         Catch ex1 As Exception
         End Try
     End Sub
@@ -69,12 +69,12 @@ Module A6InstallRemoveSubs
             If dirss.Exists = False Then
                 MkDir(DSC)
             End If
-            CommonProceduresA6.createShortcut(System.Environment.GetFolderPath(Environment.SpecialFolder.DesktopDirectory) & "\Gmail Desktop Notifier " & SMAJ & ".lnk", CommonProceduresA6.SoftwarePFfolder, "brivaliagmailnotifier.exe", "")
-            CommonProceduresA6.createShortcut(DSC & "\Gmail Desktop Notifier " & SMAJ & "." & SMIN & ".lnk", CommonProceduresA6.SoftwarePFfolder, "brivaliagmailnotifier.exe", "")
-            CommonProceduresA6.createShortcut(DSC & "\Check for updates.lnk", CommonProceduresA6.SoftwarePFfolder, "belvetor.exe", "updates")
-            CommonProceduresA6.createWebLink(DSC & "\Gmail Desktop Notifier web site.url", "http://brivalia.com")
+            CommonProcedures.createShortcut(System.Environment.GetFolderPath(Environment.SpecialFolder.DesktopDirectory) & "\Gmail Desktop Notifier " & SMAJ & ".lnk", CommonProcedures.SoftwarePFfolder, "brivaliagmailnotifier.exe", "")
+            CommonProcedures.createShortcut(DSC & "\Gmail Desktop Notifier " & SMAJ & "." & SMIN & ".lnk", CommonProcedures.SoftwarePFfolder, "brivaliagmailnotifier.exe", "")
+            CommonProcedures.createShortcut(DSC & "\Check for updates.lnk", CommonProcedures.SoftwarePFfolder, "belvetor.exe", "updates")
+            CommonProcedures.createWebLink(DSC & "\Gmail Desktop Notifier web site.url", "http://brivalia.com")
             ' The "wstartup" argument matches the one restartRunningServices passes.
-            CommonProceduresA6.createShortcut(System.Environment.GetFolderPath(Environment.SpecialFolder.Startup) & "\gmailnotif" & SMAJ & ".lnk", CommonProceduresA6.SoftwarePFfolder, "brivaliagmailnotifier.exe", "wstartup")
+            CommonProcedures.createShortcut(System.Environment.GetFolderPath(Environment.SpecialFolder.Startup) & "\gmailnotif" & SMAJ & ".lnk", CommonProcedures.SoftwarePFfolder, "brivaliagmailnotifier.exe", "wstartup")
         Else
             dirss = New System.IO.DirectoryInfo(DSC)
             If dirss.Exists Then
@@ -87,10 +87,10 @@ Module A6InstallRemoveSubs
                 End Try
 
             End If
-            If CommonProceduresA6.CheckFile(System.Environment.GetFolderPath(Environment.SpecialFolder.DesktopDirectory) & "\Gmail Desktop Notifier " & SMAJ & ".lnk") Then
+            If CommonProcedures.CheckFile(System.Environment.GetFolderPath(Environment.SpecialFolder.DesktopDirectory) & "\Gmail Desktop Notifier " & SMAJ & ".lnk") Then
                 Kill(System.Environment.GetFolderPath(Environment.SpecialFolder.DesktopDirectory) & "\Gmail Desktop Notifier " & SMAJ & ".lnk")
             End If
-            If CommonProceduresA6.CheckFile(System.Environment.GetFolderPath(Environment.SpecialFolder.Startup) & "\gmailnotif" & SMAJ & ".lnk") Then
+            If CommonProcedures.CheckFile(System.Environment.GetFolderPath(Environment.SpecialFolder.Startup) & "\gmailnotif" & SMAJ & ".lnk") Then
                 Kill(System.Environment.GetFolderPath(Environment.SpecialFolder.Startup) & "\gmailnotif" & SMAJ & ".lnk")
             End If
         End If
@@ -110,7 +110,7 @@ Module A6InstallRemoveSubs
                 day1 = "0" & day1
             End If
             Dim fsize1 As Long = 0
-            fsize1 = CommonProceduresA6.getFolderSize(CommonProceduresA6.SoftwarePFfolder) + CommonProceduresA6.getFolderSize(CommonProceduresA6.SoftwareSettingsPath)
+            fsize1 = CommonProcedures.getFolderSize(CommonProcedures.SoftwarePFfolder) + CommonProcedures.getFolderSize(CommonProcedures.SoftwareSettingsPath)
             ' EstimatedSize is in kilobytes and Int truncates, for example 5,000,000 bytes gives
             ' 4882.
             fsize1 = Int(fsize1 / 1024)
@@ -119,13 +119,13 @@ Module A6InstallRemoveSubs
                 ' CreateSubKey opens the key if it already exists, so reinstalling the same major
                 ' version overwrites its values.
                 registryKey2 = registryKey1.CreateSubKey("gmailnotif" & SMAJ)
-                registryKey2.SetValue("DisplayIcon", CommonProceduresA6.SoftwarePFfolder & "\brivaliagmailnotifier.exe")
+                registryKey2.SetValue("DisplayIcon", CommonProcedures.SoftwarePFfolder & "\brivaliagmailnotifier.exe")
                 registryKey2.SetValue("DisplayName", "Gmail Desktop Notifier")
                 registryKey2.SetValue("DisplayVersion", SMAJ & "." & SMIN)
                 registryKey2.SetValue("InstallDate", year1 & month1 & day1)
-                registryKey2.SetValue("InstallLocation", CommonProceduresA6.SoftwarePFfolder)
+                registryKey2.SetValue("InstallLocation", CommonProcedures.SoftwarePFfolder)
                 registryKey2.SetValue("Publisher", "Brivalia GmbH")
-                registryKey2.SetValue("UninstallString", Chr(34) & CommonProceduresA6.SoftwarePFfolder & "\belvetor.exe" & Chr(34) & " uninstall")
+                registryKey2.SetValue("UninstallString", Chr(34) & CommonProcedures.SoftwarePFfolder & "\belvetor.exe" & Chr(34) & " uninstall")
                 registryKey2.SetValue("Version", SMAJ & "." & SMIN)
                 registryKey2.SetValue("EstimatedSize", fsize1, Microsoft.Win32.RegistryValueKind.DWord)
                 registryKey2.SetValue("NoModify", 1, Microsoft.Win32.RegistryValueKind.DWord)
@@ -182,7 +182,7 @@ Module A6InstallRemoveSubs
     End Sub
     Public Sub restartRunningServices()
         If SoftwareWasShutDownDuringInstallation Then
-            Process.Start(CommonProceduresA6.SoftwarePFfolder & "\brivaliagmailnotifier.exe", "wstartup")
+            Process.Start(CommonProcedures.SoftwarePFfolder & "\brivaliagmailnotifier.exe", "wstartup")
         End If
     End Sub
 End Module

@@ -1,4 +1,4 @@
-Module CommonProceduresA6
+Module CommonProcedures
     Public SoftwarePFfolder As String
     Public SoftwareSettingsPath As String
 
