@@ -1,9 +1,9 @@
 Module InstallRemoveSubs
-    Public A2(0) As String
-    Public A3(0) As String
-    Public A4(0) As String
-    Public A5(0) As String
-    Public A6(0) As Boolean
+    Public FileFolders(0) As String
+    Public FileNames(0) As String
+    Public FileSizes(0) As String
+    Public FileMD5s(0) As String
+    Public FileChanged(0) As Boolean
     Public SoftwareMajorToBeInstalled As String
     Public SoftwareMinorToBeInstalled As String
     Public SoftwareWasShutDownDuringInstallation As Boolean

@@ -168,16 +168,16 @@ Public Class Installer
             Try
                 templine = MyReader2.ReadLine
 
-                A2(ArrayID) = MyReader2.ReadLine
-                A3(ArrayID) = MyReader2.ReadLine
-                A4(ArrayID) = MyReader2.ReadLine
-                A5(ArrayID) = MyReader2.ReadLine
+                FileFolders(ArrayID) = MyReader2.ReadLine
+                FileNames(ArrayID) = MyReader2.ReadLine
+                FileSizes(ArrayID) = MyReader2.ReadLine
+                FileMD5s(ArrayID) = MyReader2.ReadLine
                 ArrayID += 1
 
-                ReDim Preserve A2(0 To ArrayID)
-                ReDim Preserve A3(0 To ArrayID)
-                ReDim Preserve A4(0 To ArrayID)
-                ReDim Preserve A5(0 To ArrayID)
+                ReDim Preserve FileFolders(0 To ArrayID)
+                ReDim Preserve FileNames(0 To ArrayID)
+                ReDim Preserve FileSizes(0 To ArrayID)
+                ReDim Preserve FileMD5s(0 To ArrayID)
             Catch ex As Exception
                 MsgBox("Can't read from the web file #2. Try to re-download setup file again.", MsgBoxStyle.Exclamation)
                 End
@@ -188,7 +188,7 @@ Public Class Installer
 
         TotalSize2download = 0
         For i = 0 To ArrayID
-            TotalSize2download = TotalSize2download + CType(A4(i), Double)
+            TotalSize2download = TotalSize2download + CType(FileSizes(i), Double)
         Next
 
         ProgressBar1.Minimum = 0
@@ -217,7 +217,7 @@ Public Class Installer
 
         ' ''create folders if not exists
         Dim CreateThisSubFolder As String
-        CreateThisSubFolder = A2(CurrentDownloadedFileInArray)
+        CreateThisSubFolder = FileFolders(CurrentDownloadedFileInArray)
         Dim MyFolders As Object = Split(CreateThisSubFolder, "\")
 
         Dim CheckedPath As String = SoftwarePFfolder
@@ -230,7 +230,7 @@ Public Class Installer
                 End If
             End If
         Next
-        If Not IsUnderFolder(SoftwarePFfolder, CheckedPath & "\" & A3(CurrentDownloadedFileInArray), False) Then
+        If Not IsUnderFolder(SoftwarePFfolder, CheckedPath & "\" & FileNames(CurrentDownloadedFileInArray), False) Then
             MsgBox("Can't read from the web file #2. Try to re-download setup file again.", MsgBoxStyle.Exclamation)
             End
         End If
@@ -247,12 +247,12 @@ Public Class Installer
         Next
 
         Dim DefinedFolder As String
-        DefinedFolder = A2(CurrentDownloadedFileInArray)
+        DefinedFolder = FileFolders(CurrentDownloadedFileInArray)
         If Len(DefinedFolder) > 0 Then
             DefinedFolder = DefinedFolder & "\"
         End If
 
-        CreateThisSubFolder = A2(CurrentDownloadedFileInArray)
+        CreateThisSubFolder = FileFolders(CurrentDownloadedFileInArray)
         CreateThisSubFolder = CreateThisSubFolder.Replace("\", "/")
         If Len(CreateThisSubFolder) > 0 Then
             CreateThisSubFolder = CreateThisSubFolder & "/"
@@ -260,8 +260,8 @@ Public Class Installer
 
         Dim ssss As String
         Try
-            RememberWhere2copy = SoftwarePFfolder & "\" & DefinedFolder & A3(CurrentDownloadedFileInArray)
-            ssss = "http://notifier.example/gmailnotif/" & SoftwareMajorToBeInstalled & "." & SoftwareMinorToBeInstalled & "/" & CreateThisSubFolder & A3(CurrentDownloadedFileInArray)
+            RememberWhere2copy = SoftwarePFfolder & "\" & DefinedFolder & FileNames(CurrentDownloadedFileInArray)
+            ssss = "http://notifier.example/gmailnotif/" & SoftwareMajorToBeInstalled & "." & SoftwareMinorToBeInstalled & "/" & CreateThisSubFolder & FileNames(CurrentDownloadedFileInArray)
             WC.DownloadFileAsync(New Uri(ssss), System.IO.Path.GetTempPath & "download_temp")
         Catch ex As Exception
             MsgBox(ex.Message.ToString, MsgBoxStyle.Exclamation, "Gmail Desktop Notifier")
@@ -296,7 +296,7 @@ Public Class Installer
             End
         End If
 
-        DownloadedSoFar = DownloadedSoFar + A4(CurrentDownloadedFileInArray - 1)
+        DownloadedSoFar = DownloadedSoFar + FileSizes(CurrentDownloadedFileInArray - 1)
         ProgressBar1.Value = DownloadedSoFar
         Application.DoEvents()
 

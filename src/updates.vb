@@ -34,7 +34,7 @@ Public Class Updates
         WC.Dispose()
         If e.Cancelled Then Exit Sub
         If e.Error IsNot Nothing Then MsgBox(e.Error.Message, MsgBoxStyle.Exclamation, "Gmail Desktop Notifier") : End
-        DownloadedSoFar = DownloadedSoFar + A4(CurrentDownloadedFileInArray - 1)
+        DownloadedSoFar = DownloadedSoFar + FileSizes(CurrentDownloadedFileInArray - 1)
         Application.DoEvents()
         DownloadInProgress = False
         If CurrentDownloadedFileInArray >= ArrayID + 1 Then DownloadCompleted()
@@ -178,32 +178,32 @@ Public Class Updates
         Do
             Try
                 s = sr.ReadLine()
-                A2(ArrayID) = sr.ReadLine()
-                A3(ArrayID) = sr.ReadLine()
-                A4(ArrayID) = sr.ReadLine()
-                A5(ArrayID) = sr.ReadLine()
-                A6(ArrayID) = False
-                If Len(A3(ArrayID)) > 0 Then
-                    s = A2(ArrayID)
-                    If Len(A2(ArrayID)) > 0 Then s = "\" & s & "\" Else s = s & "\"
-                    If Not IsInsideFolder(SoftwarePFfolder, SoftwarePFfolder & s) OrElse Not IsInsideFolder(SoftwarePFfolder, SoftwarePFfolder & s & A3(ArrayID)) Then
+                FileFolders(ArrayID) = sr.ReadLine()
+                FileNames(ArrayID) = sr.ReadLine()
+                FileSizes(ArrayID) = sr.ReadLine()
+                FileMD5s(ArrayID) = sr.ReadLine()
+                FileChanged(ArrayID) = False
+                If Len(FileNames(ArrayID)) > 0 Then
+                    s = FileFolders(ArrayID)
+                    If Len(FileFolders(ArrayID)) > 0 Then s = "\" & s & "\" Else s = s & "\"
+                    If Not IsInsideFolder(SoftwarePFfolder, SoftwarePFfolder & s) OrElse Not IsInsideFolder(SoftwarePFfolder, SoftwarePFfolder & s & FileNames(ArrayID)) Then
                         Throw New InvalidDataException()
                     End If
 
-                    If CheckFile(SoftwarePFfolder & s & A3(ArrayID)) Then
-                        md5 = MD5_Hash(SoftwarePFfolder & s & A3(ArrayID))
-                        If md5 <> A5(ArrayID) Then
+                    If CheckFile(SoftwarePFfolder & s & FileNames(ArrayID)) Then
+                        md5 = MD5_Hash(SoftwarePFfolder & s & FileNames(ArrayID))
+                        If md5 <> FileMD5s(ArrayID) Then
                             FilesChanged = FilesChanged + 1
-                            A6(ArrayID) = True
+                            FileChanged(ArrayID) = True
                         End If
                     Else
                         FilesChanged = FilesChanged + 1
-                        A6(ArrayID) = True
+                        FileChanged(ArrayID) = True
                     End If
                 End If
 
                 ArrayID = ArrayID + 1
-                ReDim Preserve A2(ArrayID), A3(ArrayID), A4(ArrayID), A5(ArrayID), A6(ArrayID)
+                ReDim Preserve FileFolders(ArrayID), FileNames(ArrayID), FileSizes(ArrayID), FileMD5s(ArrayID), FileChanged(ArrayID)
             Catch ex As Exception
                 MsgBox("Can't read from the web file #4. Try to re-install the software.", MsgBoxStyle.Exclamation)
                 End
@@ -214,7 +214,7 @@ Public Class Updates
         ArrayID = ArrayID - 2
         TotalSize2download = 0
         For I As Integer = 0 To ArrayID
-            If A6(I) Then TotalSize2download = TotalSize2download + A4(I)
+            If FileChanged(I) Then TotalSize2download = TotalSize2download + FileSizes(I)
         Next
 
         ProgressBar1.Minimum = 0
@@ -239,11 +239,11 @@ Public Class Updates
         If CurrentDownloadedFileInArray >= ArrayID + 1 Then DownloadCompleted() : Exit Sub
 
         'skipping files that doesn't need to be downloaded
-        If Not A6(CurrentDownloadedFileInArray) Then CurrentDownloadedFileInArray = CurrentDownloadedFileInArray + 1 : Exit Sub
+        If Not FileChanged(CurrentDownloadedFileInArray) Then CurrentDownloadedFileInArray = CurrentDownloadedFileInArray + 1 : Exit Sub
         DownloadInProgress = True
 
         Dim path As String
-        Dim path3 As String = A2(CurrentDownloadedFileInArray)
+        Dim path3 As String = FileFolders(CurrentDownloadedFileInArray)
         Dim path2 = Split(path3, "\")
         ChDir(SoftwarePFfolder)
         For Each item As String In path2
@@ -253,15 +253,15 @@ Public Class Updates
             End If
         Next
 
-        path = A2(CurrentDownloadedFileInArray)
+        path = FileFolders(CurrentDownloadedFileInArray)
         If Len(path) > 0 Then path = path & "\"
-        path3 = A2(CurrentDownloadedFileInArray)
+        path3 = FileFolders(CurrentDownloadedFileInArray)
         path3 = path3.Replace("\", "/")
         If Len(path3) > 0 Then path3 = path3 & "/"
         Dim WBC As String
         Try
-            WBC = "http://notifier.example/gmailnotif/" & SoftwareMajorToBeInstalled & "." & SoftwareMinorToBeInstalled & "/" & path3 & A3(CurrentDownloadedFileInArray)
-            WC.DownloadFileAsync(New System.Uri(WBC), SoftwarePFfolder & "\" & path & A3(CurrentDownloadedFileInArray))
+            WBC = "http://notifier.example/gmailnotif/" & SoftwareMajorToBeInstalled & "." & SoftwareMinorToBeInstalled & "/" & path3 & FileNames(CurrentDownloadedFileInArray)
+            WC.DownloadFileAsync(New System.Uri(WBC), SoftwarePFfolder & "\" & path & FileNames(CurrentDownloadedFileInArray))
         Catch ex As Exception
             MsgBox(ex.Message.ToString, MsgBoxStyle.Exclamation, "Gmail Desktop Notifier")
             End
