@@ -153,15 +153,15 @@ Module InstallRemoveSubs
     Public Sub stopRunningServices()
         ' The flag is reset on every call, so it only reflects the most recent stop.
         SoftwareWasShutDownDuringInstallation = False
-        Dim list1() As Process = Diagnostics.Process.GetProcesses
+        Dim processes() As Process = Diagnostics.Process.GetProcesses
         Dim moduleName1 As String
         moduleName1 = ""
-        Dim str As System.Diagnostics.Process
-        For Each str In list1
+        Dim proc As System.Diagnostics.Process
+        For Each proc In processes
             Try
                 ' Reading MainModule throws for processes whose modules this process cannot
                 ' access; those are skipped.
-                moduleName1 = str.MainModule.ModuleName.ToUpper
+                moduleName1 = proc.MainModule.ModuleName.ToUpper
             Catch ex1 As Exception
                 moduleName1 = ""
             End Try
@@ -169,8 +169,8 @@ Module InstallRemoveSubs
             If Len(moduleName1) > 0 Then
                 Try
                     ' Both sides are uppercased so the match ignores case.
-                    If str.MainModule.ModuleName.ToUpper = UCase("brivaliagmailnotifier.exe") Then
-                        str.Kill()
+                    If proc.MainModule.ModuleName.ToUpper = UCase("brivaliagmailnotifier.exe") Then
+                        proc.Kill()
                         ' The flag is set only after Kill returns without throwing.
                         SoftwareWasShutDownDuringInstallation = True
                     End If

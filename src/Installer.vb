@@ -104,8 +104,8 @@ Public Class Installer
         SoftwareMinorToBeInstalled = Split(ses, ".")(1)
     End Sub
 
-    Private Sub upDateStatus(ByVal aaa As String)
-        StatusInformation.Text = aaa
+    Private Sub upDateStatus(ByVal status As String)
+        StatusInformation.Text = status
         Application.DoEvents()
     End Sub
 
@@ -258,11 +258,11 @@ Public Class Installer
             CreateThisSubFolder = CreateThisSubFolder & "/"
         End If
 
-        Dim ssss As String
+        Dim fileUrl As String
         Try
             RememberWhere2copy = SoftwarePFfolder & "\" & DefinedFolder & FileNames(CurrentDownloadedFileInArray)
-            ssss = "http://notifier.example/gmailnotif/" & SoftwareMajorToBeInstalled & "." & SoftwareMinorToBeInstalled & "/" & CreateThisSubFolder & FileNames(CurrentDownloadedFileInArray)
-            WC.DownloadFileAsync(New Uri(ssss), System.IO.Path.GetTempPath & "download_temp")
+            fileUrl = "http://notifier.example/gmailnotif/" & SoftwareMajorToBeInstalled & "." & SoftwareMinorToBeInstalled & "/" & CreateThisSubFolder & FileNames(CurrentDownloadedFileInArray)
+            WC.DownloadFileAsync(New Uri(fileUrl), System.IO.Path.GetTempPath & "download_temp")
         Catch ex As Exception
             MsgBox(ex.Message.ToString, MsgBoxStyle.Exclamation, "Gmail Desktop Notifier")
             End

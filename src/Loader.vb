@@ -129,9 +129,9 @@ Public Class Loader
     End Sub
     Private Sub createInstallationDaemon()
         Randomize()
-        Dim wr2 As String = "i_gmailnotif" + Int(Rnd() * 99999).ToString + ".exe"
-        IO.File.Copy(Application.ExecutablePath, IO.Path.GetTempPath + wr2)
-        System.Diagnostics.Process.Start(IO.Path.GetTempPath + wr2, "installation_daemon")
+        Dim tempExeName As String = "i_gmailnotif" + Int(Rnd() * 99999).ToString + ".exe"
+        IO.File.Copy(Application.ExecutablePath, IO.Path.GetTempPath + tempExeName)
+        System.Diagnostics.Process.Start(IO.Path.GetTempPath + tempExeName, "installation_daemon")
         End
     End Sub
     Private Sub installationDaemon()
@@ -140,21 +140,21 @@ Public Class Loader
     End Sub
     Private Sub createUninstalldaemon()
         Randomize()
-        Dim wr2 As String = "r_gmailnotif" + Int(Rnd() * 99999).ToString + ".exe"
+        Dim tempExeName As String = "r_gmailnotif" + Int(Rnd() * 99999).ToString + ".exe"
         ChDir(System.IO.Path.GetTempPath)
-        IO.File.Copy(Application.ExecutablePath, IO.Path.GetTempPath + wr2)
-        System.Diagnostics.Process.Start(IO.Path.GetTempPath + wr2, "uninstall_daemon " + GetVersionFromWhichWeReRunning)
+        IO.File.Copy(Application.ExecutablePath, IO.Path.GetTempPath + tempExeName)
+        System.Diagnostics.Process.Start(IO.Path.GetTempPath + tempExeName, "uninstall_daemon " + GetVersionFromWhichWeReRunning)
         End
     End Sub
     Private Sub createUpdatesDaemon()
         Randomize()
-        Dim wr2 As String = "u_gmailnotif" + Int(Rnd() * 99999).ToString + ".exe"
-        IO.File.Copy(Application.ExecutablePath, IO.Path.GetTempPath + wr2)
+        Dim tempExeName As String = "u_gmailnotif" + Int(Rnd() * 99999).ToString + ".exe"
+        IO.File.Copy(Application.ExecutablePath, IO.Path.GetTempPath + tempExeName)
         If My.Application.CommandLineArgs.Item(0) = "updates" Then
-            System.Diagnostics.Process.Start(IO.Path.GetTempPath + wr2, "updates_daemon " + GetVersionFromWhichWeReRunning)
+            System.Diagnostics.Process.Start(IO.Path.GetTempPath + tempExeName, "updates_daemon " + GetVersionFromWhichWeReRunning)
         End If
         If My.Application.CommandLineArgs.Item(0) = "updatesh" Then
-            System.Diagnostics.Process.Start(IO.Path.GetTempPath + wr2, "updates_daemonh " + GetVersionFromWhichWeReRunning)
+            System.Diagnostics.Process.Start(IO.Path.GetTempPath + tempExeName, "updates_daemonh " + GetVersionFromWhichWeReRunning)
         End If
         End
     End Sub

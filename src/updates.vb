@@ -104,14 +104,14 @@ Public Class Updates
         If Not CheckFile(System.IO.Path.GetTempPath & "index.txt") Then
             MsgBox("Can't connect to our server. If other programs works fine with the internet then it is your firewall or antivirus blocking connection of the installer. If other programs can't connect to the internet too then it is probably internet connection failure - try again later.", MsgBoxStyle.Exclamation) : End
         End If
-        Dim direction, s As String
+        Dim releaseDate, s As String
         Dim myMajor, myMinor As Integer
         Dim NewerFound As Boolean = False
         Dim sr As New StreamReader(System.IO.Path.GetTempPath & "index.txt")
         Do Until sr.EndOfStream
             Try
                 s = sr.ReadLine
-                direction = Split(s, "|")(1)
+                releaseDate = Split(s, "|")(1)
                 s = Split(s, "|")(0)
                 myMajor = Split(s, ".")(0)
                 myMinor = Split(s, ".")(1)
@@ -242,26 +242,26 @@ Public Class Updates
         If Not FileChanged(CurrentDownloadedFileInArray) Then CurrentDownloadedFileInArray = CurrentDownloadedFileInArray + 1 : Exit Sub
         DownloadInProgress = True
 
-        Dim path As String
-        Dim path3 As String = FileFolders(CurrentDownloadedFileInArray)
-        Dim path2 = Split(path3, "\")
+        Dim localFolder As String
+        Dim urlFolder As String = FileFolders(CurrentDownloadedFileInArray)
+        Dim folders = Split(urlFolder, "\")
         ChDir(SoftwarePFfolder)
-        For Each item As String In path2
+        For Each item As String In folders
             If Len(item) > 0 Then
                 If Not CheckFolder(item) Then MkDir(item)
                 ChDir(item)
             End If
         Next
 
-        path = FileFolders(CurrentDownloadedFileInArray)
-        If Len(path) > 0 Then path = path & "\"
-        path3 = FileFolders(CurrentDownloadedFileInArray)
-        path3 = path3.Replace("\", "/")
-        If Len(path3) > 0 Then path3 = path3 & "/"
-        Dim WBC As String
+        localFolder = FileFolders(CurrentDownloadedFileInArray)
+        If Len(localFolder) > 0 Then localFolder = localFolder & "\"
+        urlFolder = FileFolders(CurrentDownloadedFileInArray)
+        urlFolder = urlFolder.Replace("\", "/")
+        If Len(urlFolder) > 0 Then urlFolder = urlFolder & "/"
+        Dim fileUrl As String
         Try
-            WBC = "http://notifier.example/gmailnotif/" & SoftwareMajorToBeInstalled & "." & SoftwareMinorToBeInstalled & "/" & path3 & FileNames(CurrentDownloadedFileInArray)
-            WC.DownloadFileAsync(New System.Uri(WBC), SoftwarePFfolder & "\" & path & FileNames(CurrentDownloadedFileInArray))
+            fileUrl = "http://notifier.example/gmailnotif/" & SoftwareMajorToBeInstalled & "." & SoftwareMinorToBeInstalled & "/" & urlFolder & FileNames(CurrentDownloadedFileInArray)
+            WC.DownloadFileAsync(New System.Uri(fileUrl), SoftwarePFfolder & "\" & localFolder & FileNames(CurrentDownloadedFileInArray))
         Catch ex As Exception
             MsgBox(ex.Message.ToString, MsgBoxStyle.Exclamation, "Gmail Desktop Notifier")
             End
