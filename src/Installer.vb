@@ -188,7 +188,7 @@ Public Class Installer
 
         TotalSize2download = 0
         For i = 0 To ArrayID
-            TotalSize2download = TotalSize2download + CType(FileSizes(i), Double)
+            TotalSize2download = TotalSize2download + FileSizes(i)
         Next
 
         ProgressBar1.Minimum = 0
@@ -313,7 +313,7 @@ Public Class Installer
     End Sub
 
     Private Sub WC_DownloadProgressChanged(ByVal sender As Object, ByVal e As System.Net.DownloadProgressChangedEventArgs) Handles WC.DownloadProgressChanged
-        If Int(DownloadedSoFar + e.BytesReceived) <= ProgressBar1.Maximum Then
+        If DownloadedSoFar + e.BytesReceived <= ProgressBar1.Maximum Then
             ProgressBar1.Value = DownloadedSoFar + e.BytesReceived
         End If
         Application.DoEvents()

@@ -27,7 +27,7 @@ Public Class Updates
     Private WithEvents WC As New System.Net.WebClient()
 
     Private Sub WC_DownloadProgressChanged(ByVal sender As Object, ByVal e As System.Net.DownloadProgressChangedEventArgs) Handles WC.DownloadProgressChanged
-        If Int(DownloadedSoFar + e.BytesReceived) <= ProgressBar1.Maximum Then ProgressBar1.Value = DownloadedSoFar + e.BytesReceived
+        If DownloadedSoFar + e.BytesReceived <= ProgressBar1.Maximum Then ProgressBar1.Value = DownloadedSoFar + e.BytesReceived
     End Sub
 
     Private Sub WC_DownloadFileCompleted(ByVal sender As Object, ByVal e As System.ComponentModel.AsyncCompletedEventArgs) Handles WC.DownloadFileCompleted
@@ -51,7 +51,7 @@ Public Class Updates
         Label1.Text = "Finishing..."
         Button1.Enabled = False
         'giving time for setup.exe and other apps to terminate
-        Dim I As Object
+        Dim I As Integer
         For I = 0 To 100
             Threading.Thread.Sleep(10)
             Application.DoEvents()
