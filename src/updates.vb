@@ -43,7 +43,7 @@ Public Class Updates
 #Region "Common Subs"
     Private Sub DownloadCompleted()
 
-        'updating registry key of software version
+        'recording the update's result
         saveS("RECENT-UPDATE-CHECK-RESULT", "UPDATED OK", SoftwareMajorToBeInstalled)
 
         Downloader.Enabled = False
@@ -64,7 +64,7 @@ Public Class Updates
 
         'restarting service if it was running few secs ago
         restartRunningServices()
-        'deleting old copy's registry entries
+        'writing new copy's registry entries
         uninstallRegistry(True, SoftwareMajorToBeInstalled, SoftwareMinorToBeInstalled)
         'removing old copy's shortcuts
         shortcutsCore(False, SoftwareMajorToBeInstalled, SoftwareMinorToBeInstalled)
