@@ -107,18 +107,18 @@ Public Class Loader
         If CheckFile(System.IO.Path.GetTempPath + "index.txt") = False Then End
         Dim objREADER As New System.IO.StreamReader(System.IO.Path.GetTempPath + "index.txt")
         Dim hint As String
-        Dim newF As String
-        Dim newD As String
+        Dim newVersion As String
+        Dim newReleaseDate As String
         Try
             hint = objREADER.ReadLine
-            newF = Split(hint, "|")(0)
-            newD = Split(hint, "|")(1)
+            newVersion = Split(hint, "|")(0)
+            newReleaseDate = Split(hint, "|")(1)
         Catch ex As Exception
             End
         End Try
         objREADER.Close()
-        If newF <> LaunchedFromMajor + "." + LaunchedFromMinor Then
-            If MsgBox("Updated version " + newF + " of Gmail Desktop Notifier released " + newD + " is available online. Would you like to download and install it now?", MsgBoxStyle.Information + MsgBoxStyle.YesNo) = MsgBoxResult.No Then End
+        If newVersion <> LaunchedFromMajor + "." + LaunchedFromMinor Then
+            If MsgBox("Updated version " + newVersion + " of Gmail Desktop Notifier released " + newReleaseDate + " is available online. Would you like to download and install it now?", MsgBoxStyle.Information + MsgBoxStyle.YesNo) = MsgBoxResult.No Then End
             System.Diagnostics.Process.Start(Application.ExecutablePath, "updates_daemon " + LaunchedFromMajor + " " + LaunchedFromMinor)
             saveS("RECENT-UPDATE-CHECK-RESULT", "UPDATES FOUND", LaunchedFromMajor)
             End
